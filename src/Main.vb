@@ -36,7 +36,7 @@ Module Main
         Input(1, str_Temp)
         WriteLine(2, str_Temp)
 
-        ' The encoded line is the 24th read (1 + 20 + 1 before it).
+        ' The encoded line is the 23rd read (1 + 20 + 1 before it).
         Input(1, str_Temp)
         str_Temp2 = F_DecryptLine(str_Temp)
 
