@@ -16,8 +16,8 @@ Module Main
         ' The error handler covers only this copy, so a missing settings file shows the message.
         ' The copy overwrites any earlier .sv backup.
         IO.File.Copy(AppDomain.CurrentDomain.BaseDirectory & "\" & cst_Config, AppDomain.CurrentDomain.BaseDirectory & "\" & cst_Config & ".sv", True)
-        ' From here, errors are no longer caught and will stop the program.
-        On Error GoTo 0
+        ' From here, an error puts the original back from the backup and still stops the program.
+        On Error GoTo RESTORE
 
         FileOpen(1, AppDomain.CurrentDomain.BaseDirectory & "\" & cst_Config & ".sv", OpenMode.Input)
         ' Output mode empties the original file, so it must be opened after the backup copy is
@@ -65,6 +65,12 @@ ERR:
         MsgBox("電子棚の設定ファイルSConfig2.txtの存在するディレクトリ上で処理を実行して下さい。")
 
         Exit Sub
+
+RESTORE:
+        Dim ex As Exception = Err.GetException()
+        FileClose(1, 2)
+        IO.File.Copy(AppDomain.CurrentDomain.BaseDirectory & "\" & cst_Config & ".sv", AppDomain.CurrentDomain.BaseDirectory & "\" & cst_Config, True)
+        Throw ex
 
     End Sub
 

@@ -17,6 +17,20 @@ Public Class MainTests
     End Sub
 
     <Fact>
+    Public Sub AFailedRunLeavesTheOriginalAndItsBackupIntact()
+        Dim dir As String = AppDomain.CurrentDomain.BaseDirectory
+        Dim bad As String() = IO.File.ReadAllLines(IO.Path.Combine(dir, "SConfig2.sample.txt"))
+        bad(22) = """" & Main.F_EncryptLine("1,2") & """"
+        IO.File.WriteAllLines(IO.Path.Combine(dir, "SConfig2.txt"), bad)
+
+        Assert.ThrowsAny(Of Exception)(Sub() Main.Main())
+        Assert.ThrowsAny(Of Exception)(Sub() Main.Main())
+
+        Assert.Equal(bad, IO.File.ReadAllLines(IO.Path.Combine(dir, "SConfig2.txt")))
+        Assert.Equal(bad, IO.File.ReadAllLines(IO.Path.Combine(dir, "SConfig2.txt.sv")))
+    End Sub
+
+    <Fact>
     Public Sub EncodesFiveDigitsACharacter()
         Assert.Equal("32817", Main.F_EncryptLine("1"))
         Assert.Equal("棚,A", Main.F_DecryptLine(Main.F_EncryptLine("棚,A")))
