@@ -2,8 +2,6 @@ Module Main
     Const cst_Config As String = "SConfig2.txt"
     Const cst_ButtonCnt As Short = 20
 
-    Dim sht_Temp As Short
-
     Dim str_Temp As String
     Dim str_Temp2 As String
     Dim str_Temp_Array() As String
