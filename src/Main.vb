@@ -27,7 +27,7 @@ Module Main
 
         ''■前後ディパーを除く
 
-        For nd = 0 To 19
+        For nd = 0 To cst_ButtonCnt - 1
             Input(1, str_Temp)
             WriteLine(2, str_Temp)
         Next nd
