@@ -89,7 +89,7 @@ RESTORE:
                 chWork = chWork + 65536
             End If
 
-            ReturnString = ReturnString & String.Format(chWork, "00000")
+            ReturnString = ReturnString & Format(chWork, "00000")
         Next
 
         Return ReturnString
